@@ -382,9 +382,8 @@ Public Class tmHIDLD
         System.Threading.Thread.Sleep(100)
         Dim md As Byte = 0
         If mode Then md = 1
-        ' Bit 7 is always cleared, and bit 0 can only be added. Passing False leaves bit 0 as
-        ' stored.
-        md = (md Or obuf.data(0)) And &H7F
+        ' Bit 0 follows mode, bit 7 is cleared and the other bits stay as stored.
+        md = md Or (obuf.data(0) And &H7E)
         UsbWR(id, &H4, 44, 1, md)
         System.Threading.Thread.Sleep(200)
         Dim iRet As Integer = 1
@@ -753,7 +752,7 @@ Public Class tmHIDLD
         If Not fHardInfo2(id, hdBdTemp9or11) Then
             d1 = obuf.data(1) * 256 + obuf.data(0)
             tmb = 0.00390625
-            coef = 524288
+            coef = 65536
         End If
 
         ' In the default 9-bit form, raw 500 gives (500 − 512) × 0.5 = −6 and raw 50 gives 25.
@@ -1088,7 +1087,7 @@ Public Class tmHIDLD
         End If
         Dim obuf() As Byte = UsbWR(id, &H19, bData)
         Dim bRet As Boolean = False
-        If (obuf(0) And &H4) = &H4 Then bRet = True
+        If (obuf(0) And &H40) = &H40 Then bRet = True
         Return bRet
     End Function
 
@@ -1893,6 +1892,9 @@ Public Class tmHIDLD
                                 Dim t As Integer = cardNo(sel)
                                 cardNo(sel) = cardNo(index)
                                 cardNo(index) = t
+                                Dim b As Boolean = mHID.bBdTempRead10bit(sel)
+                                mHID.bBdTempRead10bit(sel) = mHID.bBdTempRead10bit(index)
+                                mHID.bBdTempRead10bit(index) = b
                             End If
                             sel += 1
                         End If

@@ -53,4 +53,23 @@ Public Module Ui
         Return hid
     End Function
 
+    ''' <summary>Writes the hardware bytes (EEPROM 44 and 49) of board 0 and runs CheckUSB again.</summary>
+    Public Sub SetHard(hid As tmHIDLD.tmHIDLD, hardInfo As Byte, hardInfo2 As Byte)
+        hid.HardInfo(0) = hardInfo
+        hid.SetEEPROM(0, 49, 1, {hardInfo2}, False)
+        hid.CheckUSB()
+    End Sub
+
+    ''' <summary>Until disposed, answers each open message box as the user's click would.</summary>
+    Public Function Answer(result As DialogResult) As IDisposable
+        Dim clicker As New Windows.Forms.Timer With {.Interval = 100}
+        AddHandler clicker.Tick, Sub()
+                                     For Each box In Application.OpenForms.Cast(Of Form).Where(Function(f) f.Modal).ToArray()
+                                         box.DialogResult = result
+                                     Next
+                                 End Sub
+        clicker.Start()
+        Return clicker
+    End Function
+
 End Module
