@@ -68,9 +68,9 @@ Public Class RulesTests
     <Fact>
     Sub GetBdTempDecodesItsThreeForms()
         OnUi(Sub()
+                 Dim hid = Open()
                  Dim read = Function(bd As Integer, hardInfo As Byte, hardInfo2 As Byte) As Single
                                 Boards("\\?\hid#bdtemp#a card=1 bd=" & bd)
-                                Dim hid As New tmHIDLD.tmHIDLD(False)
                                 hid.CheckUSB()
                                 SetHard(hid, hardInfo, hardInfo2)
                                 Return hid.GetBdTemp(0)
