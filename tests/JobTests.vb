@@ -22,9 +22,10 @@ Public Class JobTests
     <Fact>
     Sub FindTheBoards()
         OnUi(Sub()
-                 Dim hid = Open("\\?\HID#find#a card=3", "\\?\hid#find#m other", "\\?\hid#find#b card=4", "\\?\hid#elsewhere#c card=5")
+                 Dim hid = Open("\\?\HID#find#a card=2", "\\?\hid#find#m other", "\\?\hid#find#b card=1")
                  Try
-                     Assert.Equal(3, hid.DevCount)
+                     Assert.Equal(2, hid.DevCount)
+                     Assert.Equal({"\\?\hid#find#b", "\\?\HID#find#a"}, {hid.DevicePath(0), hid.DevicePath(1)})
                      Assert.Equal(1, hid.ProductNo(0))
                      Assert.Equal(&HFF, hid.HardInfoB(0))
                      Assert.Equal(7, hid.HardInfo2B(0))
@@ -34,13 +35,13 @@ Public Class JobTests
                      Assert.False(hid.Updates)
                      Dim log As String = hid.Contents
                      Assert.Contains("\\?\hid#find#m", log)
-                     Assert.Contains("count = 3", log)
+                     Assert.Contains("count = 2", log)
                      Assert.Equal("", hid.Contents)
 
                      hid.Coexistence = False
-                     hid.DeviceId = "FIND"
+                     hid.DeviceId = "hid#FIND"
                      hid.CheckUSB()
-                     Assert.Equal({3, 4, 0}, {hid.CardNo(0), hid.CardNo(1), hid.CardNo(2)})
+                     Assert.Equal({1, 2, 0}, {hid.CardNo(0), hid.CardNo(1), hid.CardNo(2)})
                      hid.MaxUnit = 2
                      hid.UseUnit = 2
                      hid.CheckUSB()
