@@ -88,20 +88,20 @@ Module mHID
     End Function
 
     ''' <summary>
-    ''' Empties the device table, with room for iMaxUnit devices and one spare entry. No handle is
-    ''' closed: CheckUSB copies entries across this call.
+    ''' Empties the device table, with room for iMaxUnit devices and one spare entry, and sets
+    ''' hidDeviceCount to 0; hidDeviceCountOver is left as the last enumeration counted it. No
+    ''' handle is closed: CheckUSB copies entries across this call.
     ''' </summary>
     Public Sub tmInitHID()
         ReDim hidDevicePath(iMaxUnit)
         ReDim bBdTempRead10bit(iMaxUnit)
         hidDeviceCount = 0
-        hidDeviceCountOver = 0
     End Sub
 
     ''' <summary>
     ''' Fills the table with the present HID devices whose path contains id (any case), up to
-    ''' iMaxUnit of them, and counts the rest in hidDeviceCountOver. A handle that can't be opened
-    ''' stays Nothing. Returns True when any device matched.
+    ''' iMaxUnit of them, and counts the rest in hidDeviceCountOver, from 0 at each call. A handle
+    ''' that can't be opened stays Nothing. Returns True when any device matched.
     ''' </summary>
     Public Function tmGetUSBDevicePath(ByVal id As String) As Boolean
         Dim hidGuid As Guid
@@ -111,6 +111,7 @@ Module mHID
         ifData.cbSize = Marshal.SizeOf(ifData)
         Dim matched As Integer = 0
         Dim member As Integer = 0
+        hidDeviceCountOver = 0
         While SetupDiEnumDeviceInterfaces(deviceInfoSet, IntPtr.Zero, hidGuid, member, ifData)
             member += 1
             Dim size As Int32 = 0

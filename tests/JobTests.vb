@@ -37,6 +37,10 @@ Public Class JobTests
                      Assert.Contains("\\?\hid#find#m", log)
                      Assert.Contains("count = 2", log)
                      Assert.Equal("", hid.Contents)
+                     hid.MaxUnit = 1
+                     hid.CheckUSB()
+                     Assert.Equal({1, 2}, {hid.DevCount, hid.DevCountOver})
+                     hid.MaxUnit = 20
 
                      hid.Coexistence = False
                      hid.DeviceId = "hid#FIND"
