@@ -1586,14 +1586,14 @@ Public Class tmHIDLD
 
     ''' <summary>
     ''' The shared oscillator name and MCP4728 address change only when the reply passes the byte 0
-    ''' + byte 1 check. Otherwise they keep their earlier values.
+    ''' + byte 1 check, a sum of 0 modulo 256. Otherwise they keep their earlier values.
     ''' </summary>
     Public ReadOnly Property OSC_NAME_READ(ByVal id As Integer) As Boolean
         Get
             If isHandleInvalid(id) Then Return False
             Dim obuf As New UsbBuffer(mHID.OUTBUFSIZE, &HFF)
             obuf.data = UsbWR(id, &H1, &H2)
-            mHID.bOSC_NAME_READ = (CByte(obuf.data(0) + obuf.data(1)) = 0)
+            mHID.bOSC_NAME_READ = (((CInt(obuf.data(0)) + obuf.data(1)) And &HFF) = 0)
             If mHID.bOSC_NAME_READ Then
                 Select Case obuf.data(2)
                     Case 0

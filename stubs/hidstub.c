@@ -10,7 +10,7 @@
 
 typedef struct {
     char path[256];
-    int other, card, fw, osc, mcp, pd, ld, bd, tec, vr, alarm, over, amf;
+    int other, card, fw, osc, mcp, osccheck, pd, ld, bd, tec, vr, alarm, over, amf;
     float ocbt;
     unsigned char eep[256], eep30[256], setup[13], rep[2][4], reply[65];
     int ldon, tecon, longshort, pg, pw, code[4], mode, lock, imhere, ignore;
@@ -63,7 +63,7 @@ static void read_boards(void)
         Board *b = board_of(w);
         if (!b) break;
         present[npresent++] = (int)(b - boards);
-        b->other = b->card = b->fw = b->osc = b->mcp = b->pd = b->ld = b->bd = 0;
+        b->other = b->card = b->fw = b->osc = b->mcp = b->osccheck = b->pd = b->ld = b->bd = 0;
         b->tec = b->vr = b->alarm = b->over = b->amf = 0;
         b->ocbt = 0;
         while ((w = strtok(NULL, " \t\r\n"))) {
@@ -75,6 +75,7 @@ static void read_boards(void)
             else if (!strcmp(w, "fw")) b->fw = n;
             else if (!strcmp(w, "osc")) b->osc = n;
             else if (!strcmp(w, "mcp")) b->mcp = n;
+            else if (!strcmp(w, "osccheck")) b->osccheck = n;
             else if (!strcmp(w, "pd")) b->pd = n;
             else if (!strcmp(w, "ld")) b->ld = n;
             else if (!strcmp(w, "bd")) b->bd = n;
@@ -100,7 +101,7 @@ static void exchange(Board *b, const unsigned char *in, unsigned char *r)
     if (b->other) return;
     switch (in[1]) {
     case 0x01:
-        if (a == 2) { r[2] = b->osc; r[3] = b->mcp; }
+        if (a == 2) { r[0] = b->osccheck; r[1] = -b->osccheck; r[2] = b->osc; r[3] = b->mcp; }
         else put16(r, b->fw);
         break;
     case 0x02: r[0] = b->card; break;

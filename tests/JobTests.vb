@@ -95,7 +95,7 @@ Public Class JobTests
     <Fact>
     Sub IdentifyABoard()
         OnUi(Sub()
-                 Dim hid = Open("\\?\hid#ident#a card=7 fw=0x104F osc=1 mcp=0x61")
+                 Dim hid = Open("\\?\hid#ident#a card=7 fw=0x104F osc=1 mcp=0x61 osccheck=0x10")
                  Assert.Equal(7, hid.GetCardNumber(0))
                  Assert.Equal("10 4f", hid.getFirmVersion(0))
                  Assert.Equal(&H104FUS, hid.FirmwareVerion(0))
