@@ -240,10 +240,11 @@ Public Class tmHIDLD
         End Get
         Set(ByVal value As Byte())
             ' Arrays shorter than eight bytes are ignored. Only the first of the two writes asks
-            ' for confirmation.
+            ' for confirmation; the second follows only when the first was written.
             If value.Length < 8 Then Exit Property
-            SetEEPROM(id, 2, 2, {value(0), value(1)}, True)
-            SetEEPROM(id, &HA0, &H6, {value(2), value(3), value(4), value(5), value(6), value(7)}, False)
+            If SetEEPROM(id, 2, 2, {value(0), value(1)}, True) Then
+                SetEEPROM(id, &HA0, &H6, {value(2), value(3), value(4), value(5), value(6), value(7)}, False)
+            End If
         End Set
     End Property
 

@@ -107,6 +107,9 @@ Public Class JobTests
                  Using Answer(DialogResult.OK)
                      hid.SerialNumber(0) = {1, 2, 3, 4, 5, 6, 7, 8}
                  End Using
+                 Using Answer(DialogResult.Cancel)
+                     hid.SerialNumber(0) = {9, 9, 9, 9, 9, 9, 9, 9}
+                 End Using
                  Assert.Equal(New Byte() {1, 2, 3, 4, 5, 6, 7, 8}, hid.SerialNumber(0).Take(8))
                  hid.CheckUSB()
                  Assert.Equal(107, hid.CardNo(0))
