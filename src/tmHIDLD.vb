@@ -1291,7 +1291,7 @@ Public Class tmHIDLD
     ''' as their low 16 bits only, high byte first. PowerLockSetupRead reverses the same order.
     ''' </summary>
     Public Sub PowerLockSetup(ByVal id As Integer, ByVal ValA As Single, ByVal ValB As Single, ByVal TempMax As Integer, ByVal TempMin As Integer, ByVal Mode As Integer)
-        Dim ibuf(20) As Byte
+        Dim ibuf(mHID.OUTBUFSIZE) As Byte
         ibuf(0) = 0
         ibuf(1) = &H11
         ibuf(2) = &H3
@@ -1350,7 +1350,7 @@ Public Class tmHIDLD
     ''' </summary>
     Public Sub PowerLockSetupRead(ByVal id As Integer)
         Try
-            Dim ibuf(20) As Byte
+            Dim ibuf(mHID.OUTBUFSIZE) As Byte
             ibuf(0) = 0
             ibuf(1) = &H11
             ibuf(2) = &H4
