@@ -132,9 +132,9 @@ Public Class tmHIDLD
     ''' </summary>
     Public ReadOnly Property Contents() As String
         Get
-            Dim command As New System.Text.StringBuilder(stbContents.ToString)
+            Dim text As String = stbContents.ToString
             stbContents.Remove(0, stbContents.Length)
-            Return command.ToString()
+            Return text
         End Get
     End Property
 
@@ -298,7 +298,6 @@ Public Class tmHIDLD
     ''' The EEPROM pair is stored high byte first, e.g. 0x01 0x2C gives 300.
     ''' </summary>
     Public Function GetEEP_Short(ByVal id As Integer, ByVal add As Byte) As Int16
-        Dim obuf As New UsbBuffer(mHID.OUTBUFSIZE, &HFF)
         If isHandleInvalid(id) Then Return 0
         Dim bt(1) As Byte
         Array.Copy(UsbWR(id, &H3, add, 2), bt, 2)
@@ -344,7 +343,6 @@ Public Class tmHIDLD
     ''' Stored low byte first at EEP_PLIMITL, the same order SetOverLightLimit writes.
     ''' </summary>
     Public Function GetOverLightLimit(ByVal id As Integer) As UInt16
-        Dim obuf As New UsbBuffer(mHID.OUTBUFSIZE, &HFF)
         If isHandleInvalid(id) Then Return 0
         Dim bt(1) As Byte
         Array.Copy(UsbWR(id, &H3, EEP_PLIMITL, 2), bt, 2)
@@ -634,8 +632,7 @@ Public Class tmHIDLD
         If fHardInfo(id, hdDA2_048V_DA3V) Then temp *= 1000 / 1024
 
         Dim dt() As Byte = Val2Dac(id, temp, 40.0F)
-        Dim obuf As New UsbBuffer(mHID.OUTBUFSIZE, &HFF)
-        obuf.data = UsbWR(id, &HA, dt(0), dt(1))
+        UsbWR(id, &HA, dt(0), dt(1))
         Return temp
     End Function
 
@@ -768,8 +765,7 @@ Public Class tmHIDLD
 
     Public Sub ConfigReset(ByVal id As Integer)
         If isHandleInvalid(id) Then Return
-        Dim obuf As New UsbBuffer(mHID.OUTBUFSIZE, &HFF)
-        obuf.data = UsbWR(id, &HD)
+        UsbWR(id, &HD)
     End Sub
 
     ''' <summary>
@@ -781,8 +777,7 @@ Public Class tmHIDLD
         If pg1 Then wt = wt Or 1
         If pg2 Then wt = wt Or 2
         If ext Then wt = wt Or 4
-        Dim obuf As New UsbBuffer(mHID.OUTBUFSIZE, &HFF)
-        obuf.data = UsbWR(id, &HE, wt)
+        UsbWR(id, &HE, wt)
     End Sub
 
     Public Function GetPGOnOff(ByVal id As Integer) As Byte
@@ -794,8 +789,7 @@ Public Class tmHIDLD
 
     Public Sub SetPG2SingleShot(ByVal id As Integer)
         If isHandleInvalid(id) Then Return
-        Dim obuf As New UsbBuffer(mHID.OUTBUFSIZE, &HFF)
-        obuf.data = UsbWR(id, &HE, &H8)
+        UsbWR(id, &HE, &H8)
     End Sub
 
     ''' <summary>
@@ -803,8 +797,7 @@ Public Class tmHIDLD
     ''' </summary>
     Public Sub SetPG1Repetition(ByVal id As Integer, ByVal freq As UInteger)
         If isHandleInvalid(id) Then Return
-        Dim obuf As New UsbBuffer(mHID.OUTBUFSIZE, &HFF)
-        obuf.data = UsbWR(id, &HF, CByte((freq >> 24) And &HFF), CByte((freq >> 16) And &HFF), CByte((freq >> 8) And &HFF), CByte((freq >> 0) And &HFF))
+        UsbWR(id, &HF, CByte((freq >> 24) And &HFF), CByte((freq >> 16) And &HFF), CByte((freq >> 8) And &HFF), CByte((freq >> 0) And &HFF))
     End Sub
 
     ''' <summary>
@@ -826,9 +819,8 @@ Public Class tmHIDLD
 
     Public Sub SetPG2Repetition(ByVal id As Integer, ByVal freq As UInteger)
         If isHandleInvalid(id) Then Return
-        Dim obuf As New UsbBuffer(mHID.OUTBUFSIZE, &HFF)
 
-        obuf.data = UsbWR(id, &H10, CByte((freq >> 24) And &HFF), CByte((freq >> 16) And &HFF), CByte((freq >> 8) And &HFF), CByte((freq >> 0) And &HFF))
+        UsbWR(id, &H10, CByte((freq >> 24) And &HFF), CByte((freq >> 16) And &HFF), CByte((freq >> 8) And &HFF), CByte((freq >> 0) And &HFF))
 
     End Sub
 
@@ -866,8 +858,7 @@ Public Class tmHIDLD
 
     Public Sub ImHere(ByVal id As Integer, ByVal sec As Byte)
         If isHandleInvalid(id) Then Return
-        Dim obuf As New UsbBuffer(mHID.OUTBUFSIZE, &HFF)
-        obuf.data = UsbWR(id, &H12, sec)
+        UsbWR(id, &H12, sec)
     End Sub
 
     Public Function getDA(ByVal id As Integer) As Single
@@ -920,23 +911,21 @@ Public Class tmHIDLD
 
     Public Sub SetBias(ByVal id As Integer, ByVal val As Single)
         If isHandleInvalid(id) Then Return
-        Dim ibuf As New UsbBuffer(mHID.OUTBUFSIZE, &HFF)
         Dim sm As Single = 200.0F
         If Not fHardInfo2(id, hd200mA_500mA) Then sm = 500.0F
         If val > sm Then val = sm
         Dim dt() As Byte = Val2Dac(id, val, getCoeBias(id))
-        ibuf.data = UsbWR(id, &H13, dt(0), dt(1))
+        UsbWR(id, &H13, dt(0), dt(1))
     End Sub
 
     Public Sub SetBiasAdj(ByVal id As Integer, ByVal val As Single)
         If isHandleInvalid(id) Then Return
-        Dim ibuf As New UsbBuffer(mHID.OUTBUFSIZE, &HFF)
         Dim sm As Single = 200.0F
         If Not fHardInfo2(id, hd200mA_500mA) Then sm = 500.0F
         If val > sm Then val = sm
         Dim dt() As Byte = Val2Dac(id, val, getCoeBias(id))
         ' Same request as SetBias, with 0x80 added to the high byte.
-        ibuf.data = UsbWR(id, &H13, dt(0) Or &H80, dt(1))
+        UsbWR(id, &H13, dt(0) Or &H80, dt(1))
     End Sub
 
     ''' <summary>
@@ -975,19 +964,17 @@ Public Class tmHIDLD
 
     Public Sub SetLDCurrent(ByVal id As Integer, ByVal val As Single)
         If isHandleInvalid(id) Then Return
-        Dim ibuf As New UsbBuffer(mHID.OUTBUFSIZE, &HFF)
         If val > 200.0F Then val = 200.0F
         Dim dt() As Byte = Val2Dac(id, val, getCoePulse(id))
-        ibuf.data = UsbWR(id, &H14, dt(0), dt(1))
+        UsbWR(id, &H14, dt(0), dt(1))
     End Sub
 
     Public Sub SetLDCurrentAdj(ByVal id As Integer, ByVal val As Single)
         If isHandleInvalid(id) Then Return
         Try
-            Dim ibuf As New UsbBuffer(mHID.OUTBUFSIZE, &HFF)
             If val > 200.0F Then val = 200.0F
             Dim dt() As Byte = Val2Dac(id, val, getCoePulse(id))
-            ibuf.data = UsbWR(id, &H14, dt(0) Or &H80, dt(1))
+            UsbWR(id, &H14, dt(0) Or &H80, dt(1))
         Catch ex As Exception
             MsgBox(ex.Message, , "SetLDCurrentAdj")
         End Try
@@ -1007,18 +994,16 @@ Public Class tmHIDLD
 
     Public Sub SetDCCurrent(ByVal id As Integer, ByVal val As Single)
         If isHandleInvalid(id) Then Return
-        Dim ibuf As New UsbBuffer(mHID.OUTBUFSIZE, &HFF)
         If val > 300.0F Then val = 300.0F
         Dim dt() As Byte = Val2Dac(id, val, getCoeSOA(id))
-        ibuf.data = UsbWR(id, &H15, dt(0), dt(1))
+        UsbWR(id, &H15, dt(0), dt(1))
     End Sub
 
     Public Sub SetDCCurrentAdj(ByVal id As Integer, ByVal val As Single)
         If isHandleInvalid(id) Then Return
-        Dim ibuf As New UsbBuffer(mHID.OUTBUFSIZE, &HFF)
         If val > 300.0F Then val = 300.0F
         Dim dt() As Byte = Val2Dac(id, val, getCoeSOA(id))
-        ibuf.data = UsbWR(id, &H15, dt(0) Or &H80, dt(1))
+        UsbWR(id, &H15, dt(0) Or &H80, dt(1))
     End Sub
 
     Public Function GetDCCurrent(ByVal id As Integer) As Single
