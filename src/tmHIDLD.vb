@@ -91,7 +91,7 @@ Public Class tmHIDLD
             mHID.tmrInt.Stop()
             mHID.bCoexistence = True
         Catch ex As Exception
-            MsgBox(ex.Message.ToString, , "New")
+            MsgBox(ex.Message, , "New")
         End Try
 
     End Sub
@@ -414,7 +414,7 @@ Public Class tmHIDLD
         Dim obuf As New UsbBuffer(mHID.OUTBUFSIZE, &HFF)
         ' Reply byte 1 × 5.556, e.g. 90 gives about 500.
         obuf.data = UsbWR(id, &H8, &H2)
-        Return (CSng(obuf.data(1)) * 5.556)
+        Return (obuf.data(1) * 5.556)
     End Function
 
 
@@ -1822,7 +1822,7 @@ Public Class tmHIDLD
                     ' When serial byte 1 is not 0xFF it replaces the number used for sorting only.
                     ' The cardNo stored in the device entry keeps the sum above.
                     If Me.SerialNumber(ix)(1) <> &HFF Then
-                        cardNo(ix) = CInt(Me.SerialNumber(ix)(1))
+                        cardNo(ix) = Me.SerialNumber(ix)(1)
                     End If
 
                     obuf.data = Me.GetEEPROM(ix, 44, 1)
