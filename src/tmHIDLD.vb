@@ -87,7 +87,7 @@ Public Class tmHIDLD
             End If
             mHID.tmInitHID()
             mHID.tmrInt.Interval = System.TimeSpan.FromMilliseconds(1000)
-            AddHandler mHID.tmrInt.Tick, AddressOf tmrInt_tich
+            AddHandler mHID.tmrInt.Tick, AddressOf tmrInt_Tick
             mHID.tmrInt.Stop()
             mHID.bCoexistence = True
         Catch ex As Exception
@@ -1551,8 +1551,8 @@ Public Class tmHIDLD
             If fHardInfo(id, hdNone_LongShort) Then
                 iPulseWidth = 0
             Else
-                Dim ibuf() As Byte = UsbWR(id, &H22, &H2)
-                iPulseWidth = ibuf(1) + (ibuf(2) And 3) * 256
+                Dim obuf() As Byte = UsbWR(id, &H22, &H2)
+                iPulseWidth = obuf(1) + (obuf(2) And 3) * 256
             End If
             Return iPulseWidth
         End Get
@@ -1651,8 +1651,8 @@ Public Class tmHIDLD
         ibuf.data(5) = d4
         Return UsbWriteRead(ibuf.data, mHID.hidDevicePath(id).writeHandle, mHID.hidDevicePath(id).readHandle)
     End Function
-    Private Function UsbWRrf(ByVal id As Integer, ByVal obuf() As Byte) As Byte()
-        Return UsbWriteRead(obuf, mHID.hidDevicePath(id).writeHandle, mHID.hidDevicePath(id).readHandle)
+    Private Function UsbWRrf(ByVal id As Integer, ByVal ibuf() As Byte) As Byte()
+        Return UsbWriteRead(ibuf, mHID.hidDevicePath(id).writeHandle, mHID.hidDevicePath(id).readHandle)
     End Function
 
 #End Region
@@ -1754,7 +1754,7 @@ Public Class tmHIDLD
         End If
     End Sub
 
-    Private Sub tmrInt_tich(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub tmrInt_Tick(ByVal sender As Object, ByVal e As System.EventArgs)
         mHID.tmrInt.Stop()
         RaiseEvent tmDEVICECHANGE(New Object, New EventArgs)
     End Sub
@@ -1782,8 +1782,8 @@ Public Class tmHIDLD
                 Next
                 bUpdates = True
 
-                For aa As Integer = 0 To mHID.iMaxUnit - 1
-                    cardNo(aa) = 99
+                For i As Integer = 0 To mHID.iMaxUnit - 1
+                    cardNo(i) = 99
                 Next
 
                 If mHID.bCoexistence Then
@@ -1792,15 +1792,15 @@ Public Class tmHIDLD
                     ' to recover the index for IsDFBDRV. This relies on FindAll visiting elements
                     ' in order from 0. It scans the whole array, not just hidDeviceCount entries.
                     ' An entry without handles gets an all-zero reply and IsDFBDRV rejects it.
-                    Dim aaa() As mHID.TM_DEVICEPATH = Array.FindAll(mHID.hidDevicePath, Function()
-                                                                                         x += 1
-                                                                                         Return IsDFBDRV(x)
-                                                                                     End Function)
+                    Dim filtered() As mHID.TM_DEVICEPATH = Array.FindAll(mHID.hidDevicePath, Function()
+                                                                                              x += 1
+                                                                                              Return IsDFBDRV(x)
+                                                                                          End Function)
                     ' The filtered entries are collected before tmInitHID resets the table. They
                     ' are then written back from index 0, and the count is set to match.
                     mHID.tmInitHID()
-                    mHID.hidDeviceCount = aaa.Count
-                    aaa.CopyTo(mHID.hidDevicePath, 0)
+                    mHID.hidDeviceCount = filtered.Count
+                    filtered.CopyTo(mHID.hidDevicePath, 0)
                 End If
 
                 For ix As Integer = 0 To mHID.hidDeviceCount - 1
