@@ -1141,7 +1141,7 @@ Public Class tmHIDLD
     ''' </summary>
     Public Property InitialPG1(ByVal id As Integer) As Boolean
         Get
-            Dim btAr() As Byte = GetEEPROM(id, 4, 1)
+            Dim btAr() As Byte = GetEEPROM(id, EEP_PGSTAT, 1)
             If ((btAr(0) And 1) = 1) Then
                 Return True
             Else
@@ -1149,14 +1149,14 @@ Public Class tmHIDLD
             End If
         End Get
         Set(ByVal value As Boolean)
-            Dim btAr() As Byte = GetEEPROM(id, 4, 1)
+            Dim btAr() As Byte = GetEEPROM(id, EEP_PGSTAT, 1)
             If value Then
                 btAr(0) = btAr(0) Or 1
             Else
                 btAr(0) = btAr(0) And Not 1
             End If
             System.Threading.Thread.Sleep(50)
-            SetEEPROM(id, 4, 1, btAr, False)
+            SetEEPROM(id, EEP_PGSTAT, 1, btAr, False)
         End Set
     End Property
 
@@ -1164,7 +1164,7 @@ Public Class tmHIDLD
     Public Property InitialPG2(ByVal id As Integer) As Boolean
 
         Get
-            Dim btAr() As Byte = GetEEPROM(id, 4, 1)
+            Dim btAr() As Byte = GetEEPROM(id, EEP_PGSTAT, 1)
             If ((btAr(0) And 2) = 2) Then
                 Return True
             Else
@@ -1173,14 +1173,14 @@ Public Class tmHIDLD
         End Get
 
         Set(ByVal value As Boolean)
-            Dim btAr() As Byte = GetEEPROM(id, 4, 1)
+            Dim btAr() As Byte = GetEEPROM(id, EEP_PGSTAT, 1)
             If value Then
                 btAr(0) = btAr(0) Or 2
             Else
                 btAr(0) = btAr(0) And Not 2
             End If
             System.Threading.Thread.Sleep(50)
-            SetEEPROM(id, 4, 1, btAr, False)
+            SetEEPROM(id, EEP_PGSTAT, 1, btAr, False)
         End Set
 
     End Property
