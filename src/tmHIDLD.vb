@@ -1,6 +1,3 @@
-Imports Microsoft.Win32.SafeHandles
-Imports System.Runtime.InteropServices
-
 ''' <summary>
 ''' Talks to the driver boards over HID. Most methods take id, an index into mHID.hidDevicePath in
 ''' the order CheckUSB leaves it. With missing handles they return a default value instead of
@@ -1723,10 +1720,10 @@ Public Class tmHIDLD
             ' copied, so a short read leaves the tail of INBuffer as it was.
             lpBuffer = Marshal.AllocHGlobal(CInt(nNumberOfBytesToRead))
 
-            ' #1. Call the real function
+            ' ReadFile fills the unmanaged block
             If mHID.ReadFile(hFile, lpBuffer, nNumberOfBytesToRead, lpNumberOfBytesRead, lpOverlapped) Then
 
-                ' #2. Copying from unmanaged block to managed buffer
+                ' Copy from the unmanaged block to the managed buffer
                 Marshal.Copy(lpBuffer, INBuffer, 0, CInt(lpNumberOfBytesRead))
 
                 Marshal.FreeHGlobal(lpBuffer)
@@ -1935,7 +1932,4 @@ Public Class tmHIDLD
         Return bRet
     End Function
 
-
-    Private Sub tmHIDLD_tmDEVICECHANGE(sender As Object, e As EventArgs) Handles Me.tmDEVICECHANGE
-    End Sub
 End Class
